@@ -162,7 +162,7 @@ Public Class CSVImport
             attrListS = Split(secondLine, delimit).ToList
 
 
-            If attrList.Count = attrListS.Count AndAlso attrList.Count > 0 Then
+            If attrList.Count = attrListS.Count AndAlso attrList.Count > 1 Then
 
 
             Else
@@ -174,7 +174,7 @@ Public Class CSVImport
                 attrListS = Split(secondLine, delimit).ToList
 
 
-                If attrList.Count = attrListS.Count AndAlso attrList.Count > 0 Then
+                If attrList.Count = attrListS.Count AndAlso attrList.Count > 1 Then
 
 
                 Else
@@ -186,7 +186,7 @@ Public Class CSVImport
                     attrListS = Split(secondLine, delimit).ToList
 
 
-                    If attrList.Count = attrListS.Count AndAlso attrList.Count > 0 Then
+                    If attrList.Count = attrListS.Count AndAlso attrList.Count > 1 Then
 
 
                     Else
@@ -399,13 +399,13 @@ LNext:
                         allFields = fs.ReadFields
 
                         If msgLine Mod 100 = 0 Then
-                            Me.Notify(SStr(SAFStrings.SummaryImportStatusX, msgLine), False)
+                            Me.Notify(SStr(SAFStrings.TableLine, msgLine), False)
                         End If
 
                         msgLine = msgLine + 1
 
                         If (UBound(allFields) + 1) <> attrList.Count Then
-                            errText = errText & SStr(SAFStrings.RowNotImportedX, msgLine) & vbCrLf
+                            errText = errText & SStr(SAFStrings.ErrIncorrectFieldCount, msgLine) & vbCrLf
                             GoTo LNext
                         End If
 
@@ -653,7 +653,7 @@ LNext:
                         End If
                     End If
                     If fld.FType = SAFDataType.SAFDataType_Table Then
-                        Me.Notify(SStr(SAFStrings.ProcessingX, fields(key)), False)
+                        Me.Notify(SStr(SAFStrings.LinkImport, fields(key)), False)
 
                         If (fld.LinkAttributes And EnumSAFFieldLinkAttribute__1.SAFLinkAttr_NotUpdatable) = EnumSAFFieldLinkAttribute__1.SAFLinkAttr_NotUpdatable Then
                             linkColumn = fld.LinkProperty.Name
@@ -674,7 +674,7 @@ LNext:
                         End If
                         missingCodes = _safConnect.Parent.InitObject("SELECT DISTINCT A." & fields(key) & " AS C FROM " & tmpTable & " A WHERE RTrim(" & fields(key) & ") <> ''AND Not Exists (SELECT * FROM " & fld.LinkObject & " X WHERE X.Code = A." & fields(key) & ") ORDER BY 1", "", "", "", SAFRecordSetType.SAFRecordSetType_MDO)
                         If Not missingCodes.EOF Then
-                            errText = errText & SStr(SAFStrings.MissingX, fields(key)) & vbCrLf
+                            errText = errText & SStr(SAFStrings.ErrInvalidLink, fields(key)) & vbCrLf
 
                             Do While Not missingCodes.EOF
                                 errText = errText & vbTab & CStr(missingCodes.Field("C")) & vbCrLf
@@ -990,7 +990,7 @@ Nexti:
                             End If
                         End If
                         If fld.FType = SAFDataType.SAFDataType_Table Then
-                            Me.Notify(SStr(SAFStrings.ProcessingX, fields(key)), False)
+                            Me.Notify(SStr(SAFStrings.LinkImport, fields(key)), False)
 
                             If (fld.LinkAttributes And EnumSAFFieldLinkAttribute__1.SAFLinkAttr_NotUpdatable) = EnumSAFFieldLinkAttribute__1.SAFLinkAttr_NotUpdatable Then
                                 linkColumn = fld.LinkProperty.Name
@@ -1013,7 +1013,7 @@ Nexti:
                             End If
                             missingCodes = _safConnect.Parent.InitObject("SELECT DISTINCT A." & Replace(fields(key), "]", "#" & insertList & "]") & " AS C FROM " & tmpTable & " A WHERE RTrim(" & Replace(fields(key), "]", "#" & insertList & "]") & ") <> ''AND Not Exists (SELECT * FROM " & fld.LinkObject & " X WHERE X.Code = A." & Replace(fields(key), "]", "#" & insertList & "]") & ") ORDER BY 1", "", "", "", SAFRecordSetType.SAFRecordSetType_MDO)
                             If Not missingCodes.EOF Then
-                                errText = errText & SStr(SAFStrings.MissingX, Replace(fields(key), "]", "#" & insertList & "]")) & vbCrLf
+                                errText = errText & SStr(SAFStrings.ErrInvalidLink, Replace(fields(key), "]", "#" & insertList & "]")) & vbCrLf
                                 Do While Not missingCodes.EOF
                                     errText = errText & vbTab & CStr(missingCodes.Field("C")) & vbCrLf
                                     missingCodes.NextRec()
@@ -1047,7 +1047,7 @@ Nexti:
                     sw.Close()
                 End Using
 
-                MsgBox(SStr(SAFStrings.ImportfailedX, Left(fileName, InStrRev(fileName, ".", , CompareMethod.Text)) & "err.txt"))
+                MsgBox(SStr(SAFStrings.ImportErrorFormat, Left(fileName, InStrRev(fileName, ".", , CompareMethod.Text)) & "err.txt"))
             Else
                 MsgBox(SStr(SAFStrings.ImportOK))
             End If
@@ -1060,7 +1060,7 @@ Nexti:
             If Err.Number = -7777 Then
                 MsgBox(SStr(SAFStrings.ErrImportCanceled))
             Else
-                MsgBox(SStr(SAFStrings.ErrImportFailedX, Err.Description))
+                MsgBox(SStr(SAFStrings.ImportError, Err.Description))
             End If
         End Try
         Return Nothing

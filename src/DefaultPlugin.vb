@@ -10,6 +10,8 @@ Public Class DefaultPlugin
     ''' </summary>
     Sub New()
         LoadSAFStrings()
+        ' CSVImport reads files as Windows-1252, which .NET knows only through this provider.
+        System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
     End Sub
 
     ''' <summary>

@@ -1,0 +1,25 @@
+-- Stand-in for the SAF host's database: a small demo SAF database in SQLite.
+-- Every table has ID INTEGER PRIMARY KEY; a column ID<T> links to table T.
+CREATE TABLE GRUnit (ID INTEGER PRIMARY KEY, Code TEXT NOT NULL, DXCode TEXT, Name TEXT);
+INSERT INTO GRUnit (Code, DXCode, Name) VALUES ('PCS', 'PCS', 'Piece'), ('KG', 'KG', 'Kilogram'), ('H', 'H', 'Hour');
+
+CREATE TABLE GRTax (ID INTEGER PRIMARY KEY, Code TEXT NOT NULL, DXCode TEXT, Name TEXT, Rate FLOAT);
+INSERT INTO GRTax (Code, DXCode, Name, Rate) VALUES ('VAT22', 'VAT22', 'VAT 22%', 22), ('VAT0', 'VAT0', 'VAT 0%', 0);
+
+CREATE TABLE GRArticlePriceCat (ID INTEGER PRIMARY KEY, Code TEXT NOT NULL, DXCode TEXT, Name TEXT);
+
+CREATE TABLE GRArticle (ID INTEGER PRIMARY KEY, Code TEXT NOT NULL, DXCode TEXT, Name TEXT, Price FLOAT,
+    ValidFrom DATETIME, Active BIT, IDGRUnit INTEGER, IDGRArticlePriceCat INTEGER, IDStoreAccount INTEGER,
+    IDExpenseAccount INTEGER, IDRealExpenseAccount INTEGER, IDRealAccount INTEGER, IDGRTax INTEGER,
+    ArticleType TEXT, QuantityType TEXT);
+
+CREATE TABLE UserOptions (ID INTEGER PRIMARY KEY, UserID INTEGER, ObjectName TEXT, OptionName TEXT, Value TEXT);
+INSERT INTO UserOptions (UserID, ObjectName, OptionName, Value) VALUES (1, 'GRArticle', 'GRUnit', '1');
+
+CREATE TABLE GRCompany (ID INTEGER PRIMARY KEY, Code TEXT NOT NULL, DXCode TEXT, Name TEXT);
+CREATE TABLE GRCompContPerson (ID INTEGER PRIMARY KEY, Code TEXT NOT NULL, DXCode TEXT, Name TEXT, Phone TEXT, IDGRCompany INTEGER);
+CREATE TABLE GRCompanyCat (ID INTEGER PRIMARY KEY, Code TEXT NOT NULL, DXCode TEXT, Name TEXT);
+CREATE TABLE GRCompanyCatLink (ID INTEGER PRIMARY KEY, sys_flags INTEGER DEFAULT 0, IDGRCompany INTEGER, IDGRCompanyCat INTEGER, Note TEXT);
+
+CREATE TABLE EREmployee (ID INTEGER PRIMARY KEY, Code TEXT NOT NULL, DXCode TEXT, Name TEXT, Position TEXT);
+CREATE TABLE WRPerson (ID INTEGER PRIMARY KEY, Code TEXT NOT NULL, DXCode TEXT, Name TEXT, BirthDate DATETIME, IDEREmployee INTEGER);
