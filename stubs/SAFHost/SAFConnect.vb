@@ -112,7 +112,7 @@ Public Class SAFConnect
     End Function
 
     Private Function Tables() As List(Of String)
-        Return Query("SELECT name FROM sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite%' ORDER BY name", Nothing).Select(Function(r) CStr(r(0))).ToList()
+        Return Query("SELECT name FROM sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite%' ORDER BY name").Select(Function(r) CStr(r(0))).ToList()
     End Function
 
     Private Function Columns(table As String) As IEnumerable(Of (Name As String, Type As String, DefaultValue As String))
@@ -130,7 +130,7 @@ Public Class SAFConnect
     Private Function Query(sql As String, ParamArray parameters As SqliteParameter()) As List(Of Object())
         Dim rows As New List(Of Object())
         Using command As New SqliteCommand(sql, _db)
-            If parameters IsNot Nothing Then command.Parameters.AddRange(parameters.Where(Function(p) p IsNot Nothing))
+            command.Parameters.AddRange(parameters.AsEnumerable())
             Using reader = command.ExecuteReader()
                 While reader.Read()
                     Dim row(reader.FieldCount - 1) As Object
