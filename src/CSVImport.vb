@@ -424,7 +424,7 @@ LNext:
                                     eofl = Trim(allFields(j))
 
 
-                                    If Left(eofl, 1) = """" OrElse Left(eofl, 1) = "'" Then
+                                    If (Left(eofl, 1) = """" OrElse Left(eofl, 1) = "'") AndAlso Len(eofl) > 1 AndAlso Right(eofl, 1) = Left(eofl, 1) Then
                                         eofl = Mid(eofl, 2, Len(eofl) - 2)
                                     End If
 
@@ -449,7 +449,7 @@ LNext:
                                         eofl = Trim(allFields(code))
 
 
-                                        If Left(eofl, 1) = """" OrElse Left(eofl, 1) = "'" Then
+                                        If (Left(eofl, 1) = """" OrElse Left(eofl, 1) = "'") AndAlso Len(eofl) > 1 AndAlso Right(eofl, 1) = Left(eofl, 1) Then
                                             eofl = Mid(eofl, 2, Len(eofl) - 2)
                                         End If
                                         masterTableName = dataTypeMaster
@@ -463,7 +463,7 @@ LNext:
                                         eofl = Trim(allFields(j))
 
 
-                                        If Left(eofl, 1) = """" OrElse Left(eofl, 1) = "'" Then
+                                        If (Left(eofl, 1) = """" OrElse Left(eofl, 1) = "'") AndAlso Len(eofl) > 1 AndAlso Right(eofl, 1) = Left(eofl, 1) Then
                                             eofl = Mid(eofl, 2, Len(eofl) - 2)
                                         End If
                                         lastProcessed = lastProcessed & fieldCode & "'" & Replace(eofl, "'", "''") & "',"
@@ -650,6 +650,7 @@ LNext:
                                     Exit For
                                 End If
                             Next
+                            If Not (fld.FType = SAFDataType.SAFDataType_Table AndAlso fld.LinkProperty.Value = key) Then fld = safObject.Fields.Item(key)
                         End If
                     End If
                     If fld.FType = SAFDataType.SAFDataType_Table Then
@@ -986,6 +987,7 @@ Nexti:
                                             Exit For
                                         End If
                                     Next
+                                    If Not (fld.FType = SAFDataType.SAFDataType_Table AndAlso fld.LinkProperty.Value = key) Then fld = safObject.Fields.Item(key)
                                 End If
                             End If
                         End If
