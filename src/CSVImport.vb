@@ -54,10 +54,10 @@ Public Class CSVImport
 
     Private Function ImportData(ByVal safConnect As ISAFConnect, ByVal fileName As String) As Object Implements ISAFImportExportNET.ImportData
 
-        Dim code As Integer
+        Dim codeColumn As Integer
         Dim multiTables As Boolean
         Dim lineIDs As Integer
-        Dim fieldCode As String
+        Dim unicodePrefix As String
         Dim ora As String
         Dim delimit As String
         Dim errText As String = ""
@@ -65,9 +65,9 @@ Public Class CSVImport
         Dim fields As Dictionary(Of String, String)
         Dim attrList As List(Of String)
         Dim j As Integer
-        Dim msgLine As Integer
+        Dim lineNo As Integer
         Dim lastProcessed As String = ""
-        Dim valueSingle As String
+        Dim headerTable As String
         Dim tablesIDs As Dictionary(Of Integer, String)
         Dim updateLista As String
         Dim overwriteExist As Boolean
@@ -81,12 +81,12 @@ Public Class CSVImport
         Dim noMasterTable As Dictionary(Of String, String)
         Dim tabOrig As String
         Dim insertSql As String
-        Dim paramTmpTable As String = ""
+        Dim masterTmpTable As String = ""
         Dim langStr As String
         Dim sql As String
         Dim firstLine As String
         Dim secondLine As String
-        Dim tmpFile As StreamReader
+        Dim reader As StreamReader
         Dim safTable As String = ""
         Dim safObject As ISAFObject
         Dim tableInfos As ISAFParams
@@ -101,7 +101,7 @@ Public Class CSVImport
         Dim oora As String
         Dim updateListi As String
         Dim attributeTypes As String
-        Dim eofl As String
+        Dim cellValue As String
         Dim linkColumn As String
         Dim masterTableName As String
         Dim detailField As String
@@ -149,11 +149,11 @@ Public Class CSVImport
                 registers.Sort()
             End If
 
-            tmpFile = New StreamReader(fileName, System.Text.Encoding.GetEncoding("Windows-1252"), True)
+            reader = New StreamReader(fileName, System.Text.Encoding.GetEncoding("Windows-1252"), True)
 
-            firstLine = tmpFile.ReadLine()
+            firstLine = reader.ReadLine()
 
-            secondLine = tmpFile.ReadLine()
+            secondLine = reader.ReadLine()
 
             delimit = ";"
 
@@ -197,7 +197,7 @@ Public Class CSVImport
 
             End If
 
-            tmpFile.Close()
+            reader.Close()
 
 
             paramsValues = Me._safConnect.Parent.NewISAFParams
@@ -255,27 +255,27 @@ Public Class CSVImport
 
             tmpTable = "tmpImportCSV" & CStr(_safConnect.UserID)
 
-            paramTmpTable = tmpTable
+            masterTmpTable = tmpTable
 
             _safConnect.ExecuteSQL("IF OBJECT_ID (N'" & tmpTable & "', N'U') IS NOT NULL DROP TABLE " & tmpTable)
-            tmpFile = New StreamReader(fileName, System.Text.Encoding.GetEncoding("Windows-1252"), True)
+            reader = New StreamReader(fileName, System.Text.Encoding.GetEncoding("Windows-1252"), True)
 
 
-            firstLine = tmpFile.ReadLine()
+            firstLine = reader.ReadLine()
 
 
             attrList = Split(firstLine, delimit).ToList
 
             attrListS = Split(firstLine, delimit).ToList
 
-            tmpFile.Close()
+            reader.Close()
 
             For j = 0 To attrList.Count - 1
 
                 If Len(Trim(attrList(j))) = 0 Then
                 Else
                     If attrList(j) = "kood" OrElse attrList(j) = "Code" Then
-                        code = j
+                        codeColumn = j
                     End If
                     If Left(Trim(attrList(j)), 1) = """" OrElse Left(Trim(attrList(j)), 1) = "'" Then
                         attrList(j) = Mid(Trim(attrList(j)), 2, Len(Trim(attrList(j))) - 2)
@@ -286,22 +286,22 @@ Public Class CSVImport
 
                     If Left(Trim(attrList(j)), 1) = "#" Then
                         Try
-                            valueSingle = Mid(Trim(attrList(j)), 2, InStr(attrList(j), ".", CompareMethod.Text) - 2)
-                            attrList(j) = Right(attrList(j), Len(attrList(j)) - Len(valueSingle) - 2)
+                            headerTable = Mid(Trim(attrList(j)), 2, InStr(attrList(j), ".", CompareMethod.Text) - 2)
+                            attrList(j) = Right(attrList(j), Len(attrList(j)) - Len(headerTable) - 2)
                             If InStr(attrList(j), ".") > 0 Then
 
-                                tablesIDs.Add(j * 1000, valueSingle)
-                                valueSingle = Left(attrList(j), InStr(attrList(j), ".") - 1)
+                                tablesIDs.Add(j * 1000, headerTable)
+                                headerTable = Left(attrList(j), InStr(attrList(j), ".") - 1)
 
-                                attrList(j) = Right(attrList(j), Len(attrList(j)) - Len(valueSingle) - 1)
+                                attrList(j) = Right(attrList(j), Len(attrList(j)) - Len(headerTable) - 1)
 
-                                tablesIDs.Add(j, valueSingle)
+                                tablesIDs.Add(j, headerTable)
                                 If Not noMasterTable.ContainsKey(tablesIDs(j * 1000)) Then
-                                    noMasterTable.Add(tablesIDs(j * 1000), valueSingle)
+                                    noMasterTable.Add(tablesIDs(j * 1000), headerTable)
                                 End If
 
                             Else
-                                tablesIDs.Add(j, valueSingle)
+                                tablesIDs.Add(j, headerTable)
                             End If
                         Catch
                         End Try
@@ -329,7 +329,7 @@ Public Class CSVImport
 
             Me.Notify("")
             masterTableName = ""
-            fieldCode = "N"
+            unicodePrefix = "N"
             insertSql = "CREATE TABLE " & tmpTable & " (row_no INT, "
             For j = 0 To attrList.Count - 1
                 If Len(Trim(attrList(j))) = 0 Then
@@ -379,39 +379,39 @@ Public Class CSVImport
 
             _safConnect.ExecuteSQL(insertSql, SQLExecuteEnum.SQLExecute_Default)
 
-            Using fs As New TextFieldParser(fileName, System.Text.Encoding.GetEncoding("Windows-1252"), True)
+            Using parser As New TextFieldParser(fileName, System.Text.Encoding.GetEncoding("Windows-1252"), True)
 
-                fs.TextFieldType = FieldType.Delimited
+                parser.TextFieldType = FieldType.Delimited
 
-                fs.SetDelimiters(delimit)
+                parser.SetDelimiters(delimit)
 
 
-                fs.ReadLine()
+                parser.ReadLine()
 
-                msgLine = 1
+                lineNo = 1
 
 
 LNext:
 
-                While Not fs.EndOfData
+                While Not parser.EndOfData
 
                     Try
-                        allFields = fs.ReadFields
+                        allFields = parser.ReadFields
 
-                        If msgLine Mod 100 = 0 Then
-                            Me.Notify(SStr(SAFStrings.TableLine, msgLine), False)
+                        If lineNo Mod 100 = 0 Then
+                            Me.Notify(SStr(SAFStrings.TableLine, lineNo), False)
                         End If
 
-                        msgLine = msgLine + 1
+                        lineNo = lineNo + 1
 
                         If (UBound(allFields) + 1) <> attrList.Count Then
-                            errText = errText & SStr(SAFStrings.ErrIncorrectFieldCount, msgLine) & vbCrLf
+                            errText = errText & SStr(SAFStrings.ErrIncorrectFieldCount, lineNo) & vbCrLf
                             GoTo LNext
                         End If
 
 
                         insertSql = "INSERT INTO " & tmpTable & " VALUES ("
-                        insertSql = insertSql & msgLine & ","
+                        insertSql = insertSql & lineNo & ","
 
                         diffeNames.Clear()
                         masterTableName = ""
@@ -421,14 +421,14 @@ LNext:
                             If Len(Trim(attrList(j))) = 0 Then
                             Else
                                 If Not tablesIDs.ContainsKey(j) Then
-                                    eofl = Trim(allFields(j))
+                                    cellValue = Trim(allFields(j))
 
 
-                                    If (Left(eofl, 1) = """" OrElse Left(eofl, 1) = "'") AndAlso Len(eofl) > 1 AndAlso Right(eofl, 1) = Left(eofl, 1) Then
-                                        eofl = Mid(eofl, 2, Len(eofl) - 2)
+                                    If (Left(cellValue, 1) = """" OrElse Left(cellValue, 1) = "'") AndAlso Len(cellValue) > 1 AndAlso Right(cellValue, 1) = Left(cellValue, 1) Then
+                                        cellValue = Mid(cellValue, 2, Len(cellValue) - 2)
                                     End If
 
-                                    insertSql = insertSql & fieldCode & "'" & Replace(eofl, "'", "''") & "',"
+                                    insertSql = insertSql & unicodePrefix & "'" & Replace(cellValue, "'", "''") & "',"
 
                                 Else
 
@@ -446,27 +446,27 @@ LNext:
                                         End If
 
 
-                                        eofl = Trim(allFields(code))
+                                        cellValue = Trim(allFields(codeColumn))
 
 
-                                        If (Left(eofl, 1) = """" OrElse Left(eofl, 1) = "'") AndAlso Len(eofl) > 1 AndAlso Right(eofl, 1) = Left(eofl, 1) Then
-                                            eofl = Mid(eofl, 2, Len(eofl) - 2)
+                                        If (Left(cellValue, 1) = """" OrElse Left(cellValue, 1) = "'") AndAlso Len(cellValue) > 1 AndAlso Right(cellValue, 1) = Left(cellValue, 1) Then
+                                            cellValue = Mid(cellValue, 2, Len(cellValue) - 2)
                                         End If
                                         masterTableName = dataTypeMaster
-                                        lastProcessed = "insert into " & dataTypeMaster & " values (" & msgLine & "," & fieldCode & "'" & Replace(eofl, "'", "''") & "',"
+                                        lastProcessed = "insert into " & dataTypeMaster & " values (" & lineNo & "," & unicodePrefix & "'" & Replace(cellValue, "'", "''") & "',"
                                         multiTables = True
                                     End If
 
 
                                     If masterTableName = dataTypeMaster Then
 
-                                        eofl = Trim(allFields(j))
+                                        cellValue = Trim(allFields(j))
 
 
-                                        If (Left(eofl, 1) = """" OrElse Left(eofl, 1) = "'") AndAlso Len(eofl) > 1 AndAlso Right(eofl, 1) = Left(eofl, 1) Then
-                                            eofl = Mid(eofl, 2, Len(eofl) - 2)
+                                        If (Left(cellValue, 1) = """" OrElse Left(cellValue, 1) = "'") AndAlso Len(cellValue) > 1 AndAlso Right(cellValue, 1) = Left(cellValue, 1) Then
+                                            cellValue = Mid(cellValue, 2, Len(cellValue) - 2)
                                         End If
-                                        lastProcessed = lastProcessed & fieldCode & "'" & Replace(eofl, "'", "''") & "',"
+                                        lastProcessed = lastProcessed & unicodePrefix & "'" & Replace(cellValue, "'", "''") & "',"
                                     End If
                                 End If
                             End If
@@ -964,12 +964,12 @@ Nexti:
                             masterTable = "id" & tabOrig
                         End If
 
-                        sql = "insert into " & multiTab & " (sys_flags, " & masterTable & ") select distinct (c.row_no + " & insertList & "000000), a.id from " & tabOrig & " a inner join " & paramTmpTable & " c on c.[" & attrList(code) & "]=a.code inner join " & tmpTable & " d on d.row_no=c.row_no inner join " & safTable & " b on b.code=d." & Replace(fields("CODE"), "]", "#" & insertList & "]") & " where d." & Replace(fields("CODE"), "]", "#" & insertList & "]") & "<>'' and Not Exists  (SELECT * FROM " & multiTab & " X WHERE X." & masterTable & " = A.id and X.id" & safTable & " =b.id) and Not Exists (SELECT * FROM " & multiTab & " X WHERE X.sys_flags = (c.row_no + " & insertList & "000000))"
+                        sql = "insert into " & multiTab & " (sys_flags, " & masterTable & ") select distinct (c.row_no + " & insertList & "000000), a.id from " & tabOrig & " a inner join " & masterTmpTable & " c on c.[" & attrList(codeColumn) & "]=a.code inner join " & tmpTable & " d on d.row_no=c.row_no inner join " & safTable & " b on b.code=d." & Replace(fields("CODE"), "]", "#" & insertList & "]") & " where d." & Replace(fields("CODE"), "]", "#" & insertList & "]") & "<>'' and Not Exists  (SELECT * FROM " & multiTab & " X WHERE X." & masterTable & " = A.id and X.id" & safTable & " =b.id) and Not Exists (SELECT * FROM " & multiTab & " X WHERE X.sys_flags = (c.row_no + " & insertList & "000000))"
                         _safConnect.ExecuteSQL(sql)
                         sqlUpdate = "update a set id" & safTable & " = b.id from " & multiTab & " a inner join " & tmpTable & " d on (d.row_no + " & insertList & "000000)=a.sys_flags inner join " & safTable & " b on b.code=d." & Replace(fields("CODE"), "]", "#" & insertList & "]")
                         _safConnect.ExecuteSQL(sqlUpdate)
 
-                        sql = "update a set " & noMasterTableNames & " from " & multiTab & " a  inner join " & tabOrig & " aa on aa.id=a." & masterTable & " inner join " & paramTmpTable & " c on c.[" & attrList(code) & "]=aa.code  inner join " & tmpTable & " d on d.row_no=c.row_no  inner join " & safTable & " b on (a.id" & safTable & "=b.id and b.code=d." & Replace(fields("CODE"), "]", "#" & insertList & "])")
+                        sql = "update a set " & noMasterTableNames & " from " & multiTab & " a  inner join " & tabOrig & " aa on aa.id=a." & masterTable & " inner join " & masterTmpTable & " c on c.[" & attrList(codeColumn) & "]=aa.code  inner join " & tmpTable & " d on d.row_no=c.row_no  inner join " & safTable & " b on (a.id" & safTable & "=b.id and b.code=d." & Replace(fields("CODE"), "]", "#" & insertList & "])")
 
                     Else
                         sql = "update a set id" & tabOrig & "=C.ID  from " & safTable & " A, " & tmpTable & " B, " & tabOrig & " C" & "  where C.Code=B." & tabOrig & " and A.Code=B." & Replace(fields("CODE"), "]", "#" & insertList & "]")
@@ -1036,8 +1036,8 @@ Nexti:
 
             End If
 
-            If paramTmpTable <> "" Then
-                _safConnect.ExecuteSQL("DROP TABLE " & paramTmpTable)
+            If masterTmpTable <> "" Then
+                _safConnect.ExecuteSQL("DROP TABLE " & masterTmpTable)
 
             End If
 
