@@ -66,14 +66,14 @@ Public Class CSVImport
         Dim attrList As List(Of String)
         Dim j As Integer
         Dim lineNo As Integer
-        Dim lastProcessed As String = ""
+        Dim detailSql As String = ""
         Dim headerTable As String
         Dim tablesIDs As Dictionary(Of Integer, String)
-        Dim updateLista As String
+        Dim detailUpdateList As String
         Dim overwriteExist As Boolean
         Dim missingCodes As ISAFObject
         Dim attrListS As List(Of String)
-        Dim diffeNames As Dictionary(Of String, String)
+        Dim detailTmpTables As Dictionary(Of String, String)
         Dim col As Integer
         Dim fldList As String
         Dim fldNameMasterTable As String
@@ -82,7 +82,7 @@ Public Class CSVImport
         Dim tabOrig As String
         Dim insertSql As String
         Dim masterTmpTable As String = ""
-        Dim langStr As String
+        Dim englishTableName As String
         Dim sql As String
         Dim firstLine As String
         Dim secondLine As String
@@ -91,19 +91,19 @@ Public Class CSVImport
         Dim safObject As ISAFObject
         Dim tableInfos As ISAFParams
         Dim paramsValues As ISAFParams
-        Dim dataTypeMaster As String = ""
+        Dim detailTmpTable As String = ""
         Dim tmpTable As String
         Dim noMasterTableNames As String
         Dim multiTab As String = ""
         Dim fldName As String
         Dim detailObject As ISAFObject
-        Dim sqlSelec As String
-        Dim oora As String
+        Dim detailColumns As String
+        Dim detailValues As String
         Dim updateListi As String
-        Dim attributeTypes As String
+        Dim detailUpdates As String
         Dim cellValue As String
         Dim linkColumn As String
-        Dim masterTableName As String
+        Dim currentDetailTmpTable As String
         Dim detailField As String
         Dim detailValue As String
         Dim detailNo As Integer
@@ -111,14 +111,14 @@ Public Class CSVImport
         Dim allFields As String()
         Dim masterTable As String
         Dim sqlUpdate As String
-        Dim insertList As Integer
+        Dim detailIndex As Integer
 
         Dim paramMasterTable As String = ""
 
         Try
             tablesIDs = New Dictionary(Of Integer, String)
 
-            diffeNames = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            detailTmpTables = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
             noMasterTable = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
@@ -328,7 +328,7 @@ Public Class CSVImport
             Next
 
             Me.Notify("")
-            masterTableName = ""
+            currentDetailTmpTable = ""
             unicodePrefix = "N"
             insertSql = "CREATE TABLE " & tmpTable & " (row_no INT, "
             For j = 0 To attrList.Count - 1
@@ -341,37 +341,37 @@ Public Class CSVImport
                     Else
 
                         If Not noMasterTable.ContainsKey(tablesIDs(j)) Then
-                            dataTypeMaster = "[" & Replace(tablesIDs(j), "]", "]]") & "_Tmp]"
+                            detailTmpTable = "[" & Replace(tablesIDs(j), "]", "]]") & "_Tmp]"
 
                         End If
 
 
-                        If Not diffeNames.ContainsKey(dataTypeMaster) Then
-                            diffeNames.Add(dataTypeMaster, dataTypeMaster)
+                        If Not detailTmpTables.ContainsKey(detailTmpTable) Then
+                            detailTmpTables.Add(detailTmpTable, detailTmpTable)
                             If multiTables Then
-                                lastProcessed = Left(lastProcessed, Len(lastProcessed) - 1) & ")"
-                                _safConnect.ExecuteSQL(lastProcessed, SQLExecuteEnum.SQLExecute_Default)
+                                detailSql = Left(detailSql, Len(detailSql) - 1) & ")"
+                                _safConnect.ExecuteSQL(detailSql, SQLExecuteEnum.SQLExecute_Default)
                             End If
-                            lastProcessed = "IF OBJECT_ID (N'" & Replace(dataTypeMaster, "'", "''") & "', N'U') IS NOT NULL drop table " & dataTypeMaster
-                            _safConnect.ExecuteSQL(lastProcessed)
-                            lastProcessed = "create table " & dataTypeMaster & " (row_no INT," & safTable & " nvarchar(2000),"
+                            detailSql = "IF OBJECT_ID (N'" & Replace(detailTmpTable, "'", "''") & "', N'U') IS NOT NULL drop table " & detailTmpTable
+                            _safConnect.ExecuteSQL(detailSql)
+                            detailSql = "create table " & detailTmpTable & " (row_no INT," & safTable & " nvarchar(2000),"
 
-                            masterTableName = dataTypeMaster
+                            currentDetailTmpTable = detailTmpTable
 
                             multiTables = True
                         End If
 
 
-                        If masterTableName = dataTypeMaster Then
-                            lastProcessed = lastProcessed & "[" & attrList(j) & "] nvarchar(2000),"
+                        If currentDetailTmpTable = detailTmpTable Then
+                            detailSql = detailSql & "[" & attrList(j) & "] nvarchar(2000),"
                         End If
 
                     End If
                 End If
             Next
             If multiTables Then
-                lastProcessed = Left(lastProcessed, Len(lastProcessed) - 1) & ")"
-                _safConnect.ExecuteSQL(lastProcessed, SQLExecuteEnum.SQLExecute_Default)
+                detailSql = Left(detailSql, Len(detailSql) - 1) & ")"
+                _safConnect.ExecuteSQL(detailSql, SQLExecuteEnum.SQLExecute_Default)
 
             End If
 
@@ -413,9 +413,9 @@ LNext:
                         insertSql = "INSERT INTO " & tmpTable & " VALUES ("
                         insertSql = insertSql & lineNo & ","
 
-                        diffeNames.Clear()
-                        masterTableName = ""
-                        lastProcessed = ""
+                        detailTmpTables.Clear()
+                        currentDetailTmpTable = ""
+                        detailSql = ""
                         multiTables = False
                         For j = 0 To UBound(allFields)
                             If Len(Trim(attrList(j))) = 0 Then
@@ -433,16 +433,16 @@ LNext:
                                 Else
 
                                     If Not noMasterTable.ContainsKey(tablesIDs(j)) Then
-                                        dataTypeMaster = "[" & Replace(tablesIDs(j), "]", "]]") & "_Tmp]"
+                                        detailTmpTable = "[" & Replace(tablesIDs(j), "]", "]]") & "_Tmp]"
 
                                     End If
 
 
-                                    If Not diffeNames.ContainsKey(dataTypeMaster) Then
-                                        diffeNames.Add(dataTypeMaster, dataTypeMaster)
+                                    If Not detailTmpTables.ContainsKey(detailTmpTable) Then
+                                        detailTmpTables.Add(detailTmpTable, detailTmpTable)
                                         If multiTables Then
-                                            lastProcessed = Left(lastProcessed, Len(lastProcessed) - 1) & ")"
-                                            _safConnect.ExecuteSQL(lastProcessed, SQLExecuteEnum.SQLExecute_AddNew)
+                                            detailSql = Left(detailSql, Len(detailSql) - 1) & ")"
+                                            _safConnect.ExecuteSQL(detailSql, SQLExecuteEnum.SQLExecute_AddNew)
                                         End If
 
 
@@ -452,13 +452,13 @@ LNext:
                                         If (Left(cellValue, 1) = """" OrElse Left(cellValue, 1) = "'") AndAlso Len(cellValue) > 1 AndAlso Right(cellValue, 1) = Left(cellValue, 1) Then
                                             cellValue = Mid(cellValue, 2, Len(cellValue) - 2)
                                         End If
-                                        masterTableName = dataTypeMaster
-                                        lastProcessed = "insert into " & dataTypeMaster & " values (" & lineNo & "," & unicodePrefix & "'" & Replace(cellValue, "'", "''") & "',"
+                                        currentDetailTmpTable = detailTmpTable
+                                        detailSql = "insert into " & detailTmpTable & " values (" & lineNo & "," & unicodePrefix & "'" & Replace(cellValue, "'", "''") & "',"
                                         multiTables = True
                                     End If
 
 
-                                    If masterTableName = dataTypeMaster Then
+                                    If currentDetailTmpTable = detailTmpTable Then
 
                                         cellValue = Trim(allFields(j))
 
@@ -466,14 +466,14 @@ LNext:
                                         If (Left(cellValue, 1) = """" OrElse Left(cellValue, 1) = "'") AndAlso Len(cellValue) > 1 AndAlso Right(cellValue, 1) = Left(cellValue, 1) Then
                                             cellValue = Mid(cellValue, 2, Len(cellValue) - 2)
                                         End If
-                                        lastProcessed = lastProcessed & unicodePrefix & "'" & Replace(cellValue, "'", "''") & "',"
+                                        detailSql = detailSql & unicodePrefix & "'" & Replace(cellValue, "'", "''") & "',"
                                     End If
                                 End If
                             End If
                         Next
                         If multiTables Then
-                            lastProcessed = Left(lastProcessed, Len(lastProcessed) - 1) & ")"
-                            _safConnect.ExecuteSQL(lastProcessed, SQLExecuteEnum.SQLExecute_AddNew)
+                            detailSql = Left(detailSql, Len(detailSql) - 1) & ")"
+                            _safConnect.ExecuteSQL(detailSql, SQLExecuteEnum.SQLExecute_AddNew)
                             multiTables = False
                         End If
                         insertSql = Left(insertSql, Len(insertSql) - 1) & ")"
@@ -720,21 +720,21 @@ LNext:
             Loop
 
 
-            For col = 0 To diffeNames.Count - 1
+            For col = 0 To detailTmpTables.Count - 1
 
-                dataTypeMaster = diffeNames.Keys(col)
+                detailTmpTable = detailTmpTables.Keys(col)
 
-                langStr = Mid(dataTypeMaster, 2, Len(dataTypeMaster) - 6)
-                safTable = Me._safConnect.Parent.Translate(langStr, SAFLanguageEnum.SAFLanguage_EN, SAFLanguageEnum.SAFLanguage_Current)
-                tmpTable = dataTypeMaster
+                englishTableName = Mid(detailTmpTable, 2, Len(detailTmpTable) - 6)
+                safTable = Me._safConnect.Parent.Translate(englishTableName, SAFLanguageEnum.SAFLanguage_EN, SAFLanguageEnum.SAFLanguage_Current)
+                tmpTable = detailTmpTable
                 safObject = _safConnect.Parent.NewObject(safTable)
 
                 fields = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
 
-                attributeTypes = ""
-                oora = ""
-                sqlSelec = ""
+                detailUpdates = ""
+                detailValues = ""
+                detailColumns = ""
 
                 updateListi = ""
 
@@ -790,44 +790,44 @@ LNext:
                             If fld.Attributes(ISAFFieldAttributeEnum.SAFObjectField_Auto) Then
                                 If fld.Name <> "Code" And fld.Name <> "DXCode" Then
 
-                                    attributeTypes = attributeTypes & fld.Name
+                                    detailUpdates = detailUpdates & fld.Name
                                     If overwriteExist Then
 
                                         If fld.Attributes(ISAFFieldAttributeEnum.SAFObjectField_Numeric) Then
-                                            attributeTypes = attributeTypes & " = CAST(Replace(B.[" & attrList(j) & "###],',','.') AS FLOAT),"
+                                            detailUpdates = detailUpdates & " = CAST(Replace(B.[" & attrList(j) & "###],',','.') AS FLOAT),"
 
                                         ElseIf fld.Attributes(ISAFFieldAttributeEnum.SAFObjectField_Date) Then
-                                            attributeTypes = attributeTypes & " = Convert(datetime,B.[" & attrList(j) & "###],104),"
+                                            detailUpdates = detailUpdates & " = Convert(datetime,B.[" & attrList(j) & "###],104),"
 
                                         ElseIf fld.Attributes(ISAFFieldAttributeEnum.SAFObjectField_AutoStr) Then
-                                            attributeTypes = attributeTypes & " = CAST(B.[" & attrList(j) & "###] AS NVARCHAR(2000)),"
+                                            detailUpdates = detailUpdates & " = CAST(B.[" & attrList(j) & "###] AS NVARCHAR(2000)),"
 
 
                                         ElseIf fld.FType = SAFDataType.SAFDataType_Bit Then
 
-                                            attributeTypes = attributeTypes & " = CASE WHEN CAST(B.[" & attrList(j) & "###] AS NVARCHAR(2000)) In ('0', 'No', 'Ei') THEN 0 ELSE 1 END,"
+                                            detailUpdates = detailUpdates & " = CASE WHEN CAST(B.[" & attrList(j) & "###] AS NVARCHAR(2000)) In ('0', 'No', 'Ei') THEN 0 ELSE 1 END,"
 
                                         Else
-                                            attributeTypes = attributeTypes & " = B.[" & attrList(j) & "###],"
+                                            detailUpdates = detailUpdates & " = B.[" & attrList(j) & "###],"
 
                                         End If
 
 
                                     Else
                                         If fld.Attributes(ISAFFieldAttributeEnum.SAFObjectField_Numeric) Then
-                                            attributeTypes = attributeTypes & " = CASE WHEN isnull(A." & fld.Name & ", 0) = 0 THEN CAST(Replace(B.[" & attrList(j) & "###],',','.') AS FLOAT) ELSE A." & fld.Name & " END,"
+                                            detailUpdates = detailUpdates & " = CASE WHEN isnull(A." & fld.Name & ", 0) = 0 THEN CAST(Replace(B.[" & attrList(j) & "###],',','.') AS FLOAT) ELSE A." & fld.Name & " END,"
 
 
                                         ElseIf fld.Attributes(ISAFFieldAttributeEnum.SAFObjectField_Date) Then
-                                            attributeTypes = attributeTypes & " = CASE WHEN (A." & fld.Name & " Is Null) OR Year(A." & fld.Name & ") <= 1900 THEN Convert(datetime,B.[" & attrList(j) & "###],104) ELSE A." & fld.Name & " END,"
+                                            detailUpdates = detailUpdates & " = CASE WHEN (A." & fld.Name & " Is Null) OR Year(A." & fld.Name & ") <= 1900 THEN Convert(datetime,B.[" & attrList(j) & "###],104) ELSE A." & fld.Name & " END,"
 
                                         ElseIf fld.Attributes(ISAFFieldAttributeEnum.SAFObjectField_AutoStr) Then
-                                            attributeTypes = attributeTypes & " = CASE WHEN (A." & fld.Name & " Is Null) OR RTrim(CAST(A." & fld.Name & " AS NVARCHAR(2000))) = '" & fld.DefaultValue & "' THEN CAST(B.[" & attrList(j) & "###] AS NVARCHAR(2000)) ELSE A." & fld.Name & " END,"
+                                            detailUpdates = detailUpdates & " = CASE WHEN (A." & fld.Name & " Is Null) OR RTrim(CAST(A." & fld.Name & " AS NVARCHAR(2000))) = '" & fld.DefaultValue & "' THEN CAST(B.[" & attrList(j) & "###] AS NVARCHAR(2000)) ELSE A." & fld.Name & " END,"
                                         ElseIf fld.FType = SAFDataType.SAFDataType_Bit Then
-                                            attributeTypes = attributeTypes & " = CASE WHEN (A." & fld.Name & " Is Null) OR A." & fld.Name & " = 0 THEN (CASE WHEN CAST(B.[" & attrList(j) & "###] AS NVARCHAR(2000)) In ('0', 'No', 'Ei') THEN 0 ELSE 1 END) ELSE A." & fld.Name & " END,"
+                                            detailUpdates = detailUpdates & " = CASE WHEN (A." & fld.Name & " Is Null) OR A." & fld.Name & " = 0 THEN (CASE WHEN CAST(B.[" & attrList(j) & "###] AS NVARCHAR(2000)) In ('0', 'No', 'Ei') THEN 0 ELSE 1 END) ELSE A." & fld.Name & " END,"
 
                                         Else
-                                            attributeTypes = attributeTypes & " = CASE WHEN (A." & fld.Name & " Is Null) OR A." & fld.Name & " = " & fld.DefaultValue & " THEN B.[" & attrList(j) & "###] ELSE A." & fld.Name & " END,"
+                                            detailUpdates = detailUpdates & " = CASE WHEN (A." & fld.Name & " Is Null) OR A." & fld.Name & " = " & fld.DefaultValue & " THEN B.[" & attrList(j) & "###] ELSE A." & fld.Name & " END,"
 
                                         End If
 
@@ -895,8 +895,8 @@ LNext:
 
                                     End If
 
-                                    sqlSelec = sqlSelec & "," & detailField
-                                    oora = oora & detailValue & ","
+                                    detailColumns = detailColumns & "," & detailField
+                                    detailValues = detailValues & detailValue & ","
                                     updateListi = updateListi & detailField & "=" & detailValue & ","
                                 End If
                             ElseIf fld.FType = SAFDataType.SAFDataType_Table AndAlso (fld.LinkAttributes And 16384) = 16384 Then
@@ -905,8 +905,8 @@ LNext:
                                 detailField = linkColumn
                                 detailValue = "(SELECT TOP 1 " & fldList & " FROM " & attrList(j) & " WHERE Code = D.[" & attrList(j) & "###])"
 
-                                sqlSelec = sqlSelec & "," & detailField
-                                oora = oora & detailValue & ","
+                                detailColumns = detailColumns & "," & detailField
+                                detailValues = detailValues & detailValue & ","
                                 updateListi = updateListi & detailField & "=" & detailValue & ","
                             End If
                         End If
@@ -914,17 +914,17 @@ LNext:
 Nexti:
                 Next
 
-                If Len(attributeTypes) > 0 Then
+                If Len(detailUpdates) > 0 Then
 
-                    attributeTypes = Left(attributeTypes, Len(attributeTypes) - 1)
+                    detailUpdates = Left(detailUpdates, Len(detailUpdates) - 1)
                 End If
 
 
-                If Len(oora) > 0 Then
+                If Len(detailValues) > 0 Then
 
-                    oora = Left(oora, Len(oora) - 1)
+                    detailValues = Left(detailValues, Len(detailValues) - 1)
 
-                    oora = ", " & oora
+                    detailValues = ", " & detailValues
 
                 End If
 
@@ -942,21 +942,21 @@ Nexti:
 
                 Me.Notify()
 
-                For insertList = 1 To maxDetailNo
+                For detailIndex = 1 To maxDetailNo
 
-                    _safConnect.ExecuteSQL("INSERT INTO " & safTable & "(Code, DXCode) SELECT DISTINCT A." & Replace(fields("CODE"), "]", "#" & insertList & "]") & ", A." & Replace(fields("CODE"), "]", "#" & insertList & "]") & " FROM " & tmpTable & " A WHERE A." & Replace(fields("CODE"), "]", "#" & insertList & "]") & "<>'' and Not Exists (SELECT * FROM " & safTable & " X WHERE X.Code = A." & Replace(fields("CODE"), "]", "#" & insertList & "]") & ")")
+                    _safConnect.ExecuteSQL("INSERT INTO " & safTable & "(Code, DXCode) SELECT DISTINCT A." & Replace(fields("CODE"), "]", "#" & detailIndex & "]") & ", A." & Replace(fields("CODE"), "]", "#" & detailIndex & "]") & " FROM " & tmpTable & " A WHERE A." & Replace(fields("CODE"), "]", "#" & detailIndex & "]") & "<>'' and Not Exists (SELECT * FROM " & safTable & " X WHERE X.Code = A." & Replace(fields("CODE"), "]", "#" & detailIndex & "]") & ")")
 
                     Me.Notify()
 
-                    updateLista = Replace(attributeTypes, "###", "#" & insertList)
+                    detailUpdateList = Replace(detailUpdates, "###", "#" & detailIndex)
 
-                    If Len(updateLista) > 0 Then
+                    If Len(detailUpdateList) > 0 Then
 
-                        _safConnect.ExecuteSQL("UPDATE A SET " & updateLista & " FROM " & safTable & " A, " & tmpTable & " B  WHERE A.Code = B." & Replace(fields("CODE"), "]", "#" & insertList & "]"))
+                        _safConnect.ExecuteSQL("UPDATE A SET " & detailUpdateList & " FROM " & safTable & " A, " & tmpTable & " B  WHERE A.Code = B." & Replace(fields("CODE"), "]", "#" & detailIndex & "]"))
                     End If
 
 
-                    noMasterTableNames = Replace(updateListi, "###", "#" & insertList)
+                    noMasterTableNames = Replace(updateListi, "###", "#" & detailIndex)
                     If multiTab <> "" Then
                         If multiTab = "WRPayAccountRel" AndAlso tabOrig = "WRPayAccount" Then
                             masterTable = "IDNOTCOUNTWRPAYACCOUNT"
@@ -964,15 +964,15 @@ Nexti:
                             masterTable = "id" & tabOrig
                         End If
 
-                        sql = "insert into " & multiTab & " (sys_flags, " & masterTable & ") select distinct (c.row_no + " & insertList & "000000), a.id from " & tabOrig & " a inner join " & masterTmpTable & " c on c.[" & attrList(codeColumn) & "]=a.code inner join " & tmpTable & " d on d.row_no=c.row_no inner join " & safTable & " b on b.code=d." & Replace(fields("CODE"), "]", "#" & insertList & "]") & " where d." & Replace(fields("CODE"), "]", "#" & insertList & "]") & "<>'' and Not Exists  (SELECT * FROM " & multiTab & " X WHERE X." & masterTable & " = A.id and X.id" & safTable & " =b.id) and Not Exists (SELECT * FROM " & multiTab & " X WHERE X.sys_flags = (c.row_no + " & insertList & "000000))"
+                        sql = "insert into " & multiTab & " (sys_flags, " & masterTable & ") select distinct (c.row_no + " & detailIndex & "000000), a.id from " & tabOrig & " a inner join " & masterTmpTable & " c on c.[" & attrList(codeColumn) & "]=a.code inner join " & tmpTable & " d on d.row_no=c.row_no inner join " & safTable & " b on b.code=d." & Replace(fields("CODE"), "]", "#" & detailIndex & "]") & " where d." & Replace(fields("CODE"), "]", "#" & detailIndex & "]") & "<>'' and Not Exists  (SELECT * FROM " & multiTab & " X WHERE X." & masterTable & " = A.id and X.id" & safTable & " =b.id) and Not Exists (SELECT * FROM " & multiTab & " X WHERE X.sys_flags = (c.row_no + " & detailIndex & "000000))"
                         _safConnect.ExecuteSQL(sql)
-                        sqlUpdate = "update a set id" & safTable & " = b.id from " & multiTab & " a inner join " & tmpTable & " d on (d.row_no + " & insertList & "000000)=a.sys_flags inner join " & safTable & " b on b.code=d." & Replace(fields("CODE"), "]", "#" & insertList & "]")
+                        sqlUpdate = "update a set id" & safTable & " = b.id from " & multiTab & " a inner join " & tmpTable & " d on (d.row_no + " & detailIndex & "000000)=a.sys_flags inner join " & safTable & " b on b.code=d." & Replace(fields("CODE"), "]", "#" & detailIndex & "]")
                         _safConnect.ExecuteSQL(sqlUpdate)
 
-                        sql = "update a set " & noMasterTableNames & " from " & multiTab & " a  inner join " & tabOrig & " aa on aa.id=a." & masterTable & " inner join " & masterTmpTable & " c on c.[" & attrList(codeColumn) & "]=aa.code  inner join " & tmpTable & " d on d.row_no=c.row_no  inner join " & safTable & " b on (a.id" & safTable & "=b.id and b.code=d." & Replace(fields("CODE"), "]", "#" & insertList & "])")
+                        sql = "update a set " & noMasterTableNames & " from " & multiTab & " a  inner join " & tabOrig & " aa on aa.id=a." & masterTable & " inner join " & masterTmpTable & " c on c.[" & attrList(codeColumn) & "]=aa.code  inner join " & tmpTable & " d on d.row_no=c.row_no  inner join " & safTable & " b on (a.id" & safTable & "=b.id and b.code=d." & Replace(fields("CODE"), "]", "#" & detailIndex & "])")
 
                     Else
-                        sql = "update a set id" & tabOrig & "=C.ID  from " & safTable & " A, " & tmpTable & " B, " & tabOrig & " C" & "  where C.Code=B." & tabOrig & " and A.Code=B." & Replace(fields("CODE"), "]", "#" & insertList & "]")
+                        sql = "update a set id" & tabOrig & "=C.ID  from " & safTable & " A, " & tmpTable & " B, " & tabOrig & " C" & "  where C.Code=B." & tabOrig & " and A.Code=B." & Replace(fields("CODE"), "]", "#" & detailIndex & "]")
                     End If
                     _safConnect.ExecuteSQL(sql)
                     Me.Notify()
@@ -1007,15 +1007,15 @@ Nexti:
                             End If
 
 
-                            _safConnect.ExecuteSQL("UPDATE " & fldName & " SET " & linkColumn & " = " & fldNameMasterTable & "." & fldList & " FROM " & safTable & " A, " & tmpTable & " B, " & fld.LinkObject & " C  WHERE A.Code = B." & Replace(fields("CODE"), "]", "#" & insertList & "]") & " AND C.Code = B." & Replace(fields(key), "]", "#" & insertList & "]") & " AND RTrim(B." & Replace(fields(key), "]", "#" & insertList & "]") & ") <> ''" & If(Not overwriteExist, " AND (A." & linkColumn & " = 0 OR A." & linkColumn & " Is Null)", ""))
+                            _safConnect.ExecuteSQL("UPDATE " & fldName & " SET " & linkColumn & " = " & fldNameMasterTable & "." & fldList & " FROM " & safTable & " A, " & tmpTable & " B, " & fld.LinkObject & " C  WHERE A.Code = B." & Replace(fields("CODE"), "]", "#" & detailIndex & "]") & " AND C.Code = B." & Replace(fields(key), "]", "#" & detailIndex & "]") & " AND RTrim(B." & Replace(fields(key), "]", "#" & detailIndex & "]") & ") <> ''" & If(Not overwriteExist, " AND (A." & linkColumn & " = 0 OR A." & linkColumn & " Is Null)", ""))
                             If overwriteExist AndAlso (fld.LinkAttributes And EnumSAFFieldLinkAttribute__1.SAFLinkAttr_NotUpdatable) <> EnumSAFFieldLinkAttribute__1.SAFLinkAttr_NotUpdatable Then
-                                _safConnect.ExecuteSQL("UPDATE A SET " & linkColumn & " = Null  FROM " & safTable & " A, " & tmpTable & " B WHERE A.Code = B." & Replace(fields("CODE"), "]", "#" & insertList & "]") & " AND RTrim(B." & Replace(fields(key), "]", "#" & insertList & "]") & ") In ('', '0')")
+                                _safConnect.ExecuteSQL("UPDATE A SET " & linkColumn & " = Null  FROM " & safTable & " A, " & tmpTable & " B WHERE A.Code = B." & Replace(fields("CODE"), "]", "#" & detailIndex & "]") & " AND RTrim(B." & Replace(fields(key), "]", "#" & detailIndex & "]") & ") In ('', '0')")
 
 
                             End If
-                            missingCodes = _safConnect.Parent.InitObject("SELECT DISTINCT A." & Replace(fields(key), "]", "#" & insertList & "]") & " AS C FROM " & tmpTable & " A WHERE RTrim(" & Replace(fields(key), "]", "#" & insertList & "]") & ") <> ''AND Not Exists (SELECT * FROM " & fld.LinkObject & " X WHERE X.Code = A." & Replace(fields(key), "]", "#" & insertList & "]") & ") ORDER BY 1", "", "", "", SAFRecordSetType.SAFRecordSetType_MDO)
+                            missingCodes = _safConnect.Parent.InitObject("SELECT DISTINCT A." & Replace(fields(key), "]", "#" & detailIndex & "]") & " AS C FROM " & tmpTable & " A WHERE RTrim(" & Replace(fields(key), "]", "#" & detailIndex & "]") & ") <> ''AND Not Exists (SELECT * FROM " & fld.LinkObject & " X WHERE X.Code = A." & Replace(fields(key), "]", "#" & detailIndex & "]") & ") ORDER BY 1", "", "", "", SAFRecordSetType.SAFRecordSetType_MDO)
                             If Not missingCodes.EOF Then
-                                errText = errText & SStr(SAFStrings.ErrInvalidLink, Replace(fields(key), "]", "#" & insertList & "]")) & vbCrLf
+                                errText = errText & SStr(SAFStrings.ErrInvalidLink, Replace(fields(key), "]", "#" & detailIndex & "]")) & vbCrLf
                                 Do While Not missingCodes.EOF
                                     errText = errText & vbTab & CStr(missingCodes.Field("C")) & vbCrLf
                                     missingCodes.NextRec()
