@@ -75,10 +75,10 @@ Public Class CSVImport
         Dim attrListS As List(Of String)
         Dim detailTmpTables As Dictionary(Of String, String)
         Dim col As Integer
-        Dim fldList As String
-        Dim fldNameMasterTable As String
+        Dim sourceColumn As String
+        Dim sourceAlias As String
         Dim registers As List(Of String)
-        Dim noMasterTable As Dictionary(Of String, String)
+        Dim linkTables As Dictionary(Of String, String)
         Dim tabOrig As String
         Dim insertSql As String
         Dim masterTmpTable As String = ""
@@ -93,13 +93,13 @@ Public Class CSVImport
         Dim paramsValues As ISAFParams
         Dim detailTmpTable As String = ""
         Dim tmpTable As String
-        Dim noMasterTableNames As String
-        Dim multiTab As String = ""
-        Dim fldName As String
+        Dim linkUpdateList As String
+        Dim linkTable As String = ""
+        Dim updateAlias As String
         Dim detailObject As ISAFObject
         Dim detailColumns As String
         Dim detailValues As String
-        Dim updateListi As String
+        Dim linkUpdates As String
         Dim detailUpdates As String
         Dim cellValue As String
         Dim linkColumn As String
@@ -109,7 +109,7 @@ Public Class CSVImport
         Dim detailNo As Integer
         Dim maxDetailNo As Integer
         Dim allFields As String()
-        Dim masterTable As String
+        Dim masterIdColumn As String
         Dim sqlUpdate As String
         Dim detailIndex As Integer
 
@@ -120,7 +120,7 @@ Public Class CSVImport
 
             detailTmpTables = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
-            noMasterTable = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            linkTables = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
             Me._safConnect = safConnect
             tableInfos = Me._safConnect.Parent.TableInfos
@@ -296,8 +296,8 @@ Public Class CSVImport
                                 attrList(j) = Right(attrList(j), Len(attrList(j)) - Len(headerTable) - 1)
 
                                 tablesIDs.Add(j, headerTable)
-                                If Not noMasterTable.ContainsKey(tablesIDs(j * 1000)) Then
-                                    noMasterTable.Add(tablesIDs(j * 1000), headerTable)
+                                If Not linkTables.ContainsKey(tablesIDs(j * 1000)) Then
+                                    linkTables.Add(tablesIDs(j * 1000), headerTable)
                                 End If
 
                             Else
@@ -340,7 +340,7 @@ Public Class CSVImport
 
                     Else
 
-                        If Not noMasterTable.ContainsKey(tablesIDs(j)) Then
+                        If Not linkTables.ContainsKey(tablesIDs(j)) Then
                             detailTmpTable = "[" & Replace(tablesIDs(j), "]", "]]") & "_Tmp]"
 
                         End If
@@ -432,7 +432,7 @@ LNext:
 
                                 Else
 
-                                    If Not noMasterTable.ContainsKey(tablesIDs(j)) Then
+                                    If Not linkTables.ContainsKey(tablesIDs(j)) Then
                                         detailTmpTable = "[" & Replace(tablesIDs(j), "]", "]]") & "_Tmp]"
 
                                     End If
@@ -658,17 +658,17 @@ LNext:
 
                         If (fld.LinkAttributes And EnumSAFFieldLinkAttribute__1.SAFLinkAttr_NotUpdatable) = EnumSAFFieldLinkAttribute__1.SAFLinkAttr_NotUpdatable Then
                             linkColumn = fld.LinkProperty.Name
-                            fldList = fld.LinkProperty.Value
-                            fldName = "C"
-                            fldNameMasterTable = "A"
+                            sourceColumn = fld.LinkProperty.Value
+                            updateAlias = "C"
+                            sourceAlias = "A"
                         Else
                             linkColumn = fld.LinkProperty.Value
-                            fldList = fld.LinkProperty.Name
-                            fldName = "A"
-                            fldNameMasterTable = "C"
+                            sourceColumn = fld.LinkProperty.Name
+                            updateAlias = "A"
+                            sourceAlias = "C"
                         End If
 
-                        _safConnect.ExecuteSQL("UPDATE " & fldName & " SET " & linkColumn & " = " & fldNameMasterTable & "." & fldList & " FROM " & safTable & " A, " & tmpTable & " B, " & fld.LinkObject & " C  WHERE A.Code = B." & fields("CODE") & " AND C.Code = B." & fields(key) & " AND RTrim(B." & fields(key) & ") <> ''" & If(Not overwriteExist, " AND (A." & linkColumn & " = 0 OR A." & linkColumn & " Is Null)", ""))
+                        _safConnect.ExecuteSQL("UPDATE " & updateAlias & " SET " & linkColumn & " = " & sourceAlias & "." & sourceColumn & " FROM " & safTable & " A, " & tmpTable & " B, " & fld.LinkObject & " C  WHERE A.Code = B." & fields("CODE") & " AND C.Code = B." & fields(key) & " AND RTrim(B." & fields(key) & ") <> ''" & If(Not overwriteExist, " AND (A." & linkColumn & " = 0 OR A." & linkColumn & " Is Null)", ""))
                         If overwriteExist AndAlso (fld.LinkAttributes And EnumSAFFieldLinkAttribute__1.SAFLinkAttr_NotUpdatable) <> EnumSAFFieldLinkAttribute__1.SAFLinkAttr_NotUpdatable Then
                             _safConnect.ExecuteSQL("UPDATE A SET " & linkColumn & " = Null FROM " & safTable & " A, " & tmpTable & " B WHERE A.Code = B." & fields("CODE") & " AND RTrim(B." & fields(key) & ") In ('', '0')")
 
@@ -736,9 +736,9 @@ LNext:
                 detailValues = ""
                 detailColumns = ""
 
-                updateListi = ""
+                linkUpdates = ""
 
-                multiTab = ""
+                linkTable = ""
 
                 maxDetailNo = 1
 
@@ -752,7 +752,7 @@ LNext:
                     If tablesIDs.ContainsKey(j) AndAlso Me._safConnect.Parent.Translate(tablesIDs(j), SAFLanguageEnum.SAFLanguage_EN, SAFLanguageEnum.SAFLanguage_Current) = safTable Then
 
                         If tablesIDs.ContainsKey(j * 1000) Then
-                            multiTab = tablesIDs(j * 1000)
+                            linkTable = tablesIDs(j * 1000)
                         End If
 
                         If InStr(attrList(j), "#", CompareMethod.Text) > 0 Then
@@ -837,7 +837,7 @@ LNext:
                             End If
                             fields.Add(UCase(fld.Name), "[" & attrList(j) & "]")
                         End If
-                    ElseIf noMasterTable.Count > 0 AndAlso tablesIDs.ContainsKey(j) AndAlso noMasterTable.ContainsKey(tablesIDs(j)) AndAlso Me._safConnect.Parent.Translate(tablesIDs(j), SAFLanguageEnum.SAFLanguage_EN, SAFLanguageEnum.SAFLanguage_Current) = multiTab Then
+                    ElseIf linkTables.Count > 0 AndAlso tablesIDs.ContainsKey(j) AndAlso linkTables.ContainsKey(tablesIDs(j)) AndAlso Me._safConnect.Parent.Translate(tablesIDs(j), SAFLanguageEnum.SAFLanguage_EN, SAFLanguageEnum.SAFLanguage_Current) = linkTable Then
 
                         detailObject = _safConnect.Parent.NewObject(tablesIDs(j))
 
@@ -897,17 +897,17 @@ LNext:
 
                                     detailColumns = detailColumns & "," & detailField
                                     detailValues = detailValues & detailValue & ","
-                                    updateListi = updateListi & detailField & "=" & detailValue & ","
+                                    linkUpdates = linkUpdates & detailField & "=" & detailValue & ","
                                 End If
                             ElseIf fld.FType = SAFDataType.SAFDataType_Table AndAlso (fld.LinkAttributes And 16384) = 16384 Then
                                 linkColumn = fld.LinkProperty.Value
-                                fldList = fld.LinkProperty.Name
+                                sourceColumn = fld.LinkProperty.Name
                                 detailField = linkColumn
-                                detailValue = "(SELECT TOP 1 " & fldList & " FROM " & attrList(j) & " WHERE Code = D.[" & attrList(j) & "###])"
+                                detailValue = "(SELECT TOP 1 " & sourceColumn & " FROM " & attrList(j) & " WHERE Code = D.[" & attrList(j) & "###])"
 
                                 detailColumns = detailColumns & "," & detailField
                                 detailValues = detailValues & detailValue & ","
-                                updateListi = updateListi & detailField & "=" & detailValue & ","
+                                linkUpdates = linkUpdates & detailField & "=" & detailValue & ","
                             End If
                         End If
                     End If
@@ -928,9 +928,9 @@ Nexti:
 
                 End If
 
-                If Len(updateListi) > 0 Then
+                If Len(linkUpdates) > 0 Then
 
-                    updateListi = Left(updateListi, Len(updateListi) - 1)
+                    linkUpdates = Left(linkUpdates, Len(linkUpdates) - 1)
 
                 End If
 
@@ -956,20 +956,20 @@ Nexti:
                     End If
 
 
-                    noMasterTableNames = Replace(updateListi, "###", "#" & detailIndex)
-                    If multiTab <> "" Then
-                        If multiTab = "WRPayAccountRel" AndAlso tabOrig = "WRPayAccount" Then
-                            masterTable = "IDNOTCOUNTWRPAYACCOUNT"
+                    linkUpdateList = Replace(linkUpdates, "###", "#" & detailIndex)
+                    If linkTable <> "" Then
+                        If linkTable = "WRPayAccountRel" AndAlso tabOrig = "WRPayAccount" Then
+                            masterIdColumn = "IDNOTCOUNTWRPAYACCOUNT"
                         Else
-                            masterTable = "id" & tabOrig
+                            masterIdColumn = "id" & tabOrig
                         End If
 
-                        sql = "insert into " & multiTab & " (sys_flags, " & masterTable & ") select distinct (c.row_no + " & detailIndex & "000000), a.id from " & tabOrig & " a inner join " & masterTmpTable & " c on c.[" & attrList(codeColumn) & "]=a.code inner join " & tmpTable & " d on d.row_no=c.row_no inner join " & safTable & " b on b.code=d." & Replace(fields("CODE"), "]", "#" & detailIndex & "]") & " where d." & Replace(fields("CODE"), "]", "#" & detailIndex & "]") & "<>'' and Not Exists  (SELECT * FROM " & multiTab & " X WHERE X." & masterTable & " = A.id and X.id" & safTable & " =b.id) and Not Exists (SELECT * FROM " & multiTab & " X WHERE X.sys_flags = (c.row_no + " & detailIndex & "000000))"
+                        sql = "insert into " & linkTable & " (sys_flags, " & masterIdColumn & ") select distinct (c.row_no + " & detailIndex & "000000), a.id from " & tabOrig & " a inner join " & masterTmpTable & " c on c.[" & attrList(codeColumn) & "]=a.code inner join " & tmpTable & " d on d.row_no=c.row_no inner join " & safTable & " b on b.code=d." & Replace(fields("CODE"), "]", "#" & detailIndex & "]") & " where d." & Replace(fields("CODE"), "]", "#" & detailIndex & "]") & "<>'' and Not Exists  (SELECT * FROM " & linkTable & " X WHERE X." & masterIdColumn & " = A.id and X.id" & safTable & " =b.id) and Not Exists (SELECT * FROM " & linkTable & " X WHERE X.sys_flags = (c.row_no + " & detailIndex & "000000))"
                         _safConnect.ExecuteSQL(sql)
-                        sqlUpdate = "update a set id" & safTable & " = b.id from " & multiTab & " a inner join " & tmpTable & " d on (d.row_no + " & detailIndex & "000000)=a.sys_flags inner join " & safTable & " b on b.code=d." & Replace(fields("CODE"), "]", "#" & detailIndex & "]")
+                        sqlUpdate = "update a set id" & safTable & " = b.id from " & linkTable & " a inner join " & tmpTable & " d on (d.row_no + " & detailIndex & "000000)=a.sys_flags inner join " & safTable & " b on b.code=d." & Replace(fields("CODE"), "]", "#" & detailIndex & "]")
                         _safConnect.ExecuteSQL(sqlUpdate)
 
-                        sql = "update a set " & noMasterTableNames & " from " & multiTab & " a  inner join " & tabOrig & " aa on aa.id=a." & masterTable & " inner join " & masterTmpTable & " c on c.[" & attrList(codeColumn) & "]=aa.code  inner join " & tmpTable & " d on d.row_no=c.row_no  inner join " & safTable & " b on (a.id" & safTable & "=b.id and b.code=d." & Replace(fields("CODE"), "]", "#" & detailIndex & "])")
+                        sql = "update a set " & linkUpdateList & " from " & linkTable & " a  inner join " & tabOrig & " aa on aa.id=a." & masterIdColumn & " inner join " & masterTmpTable & " c on c.[" & attrList(codeColumn) & "]=aa.code  inner join " & tmpTable & " d on d.row_no=c.row_no  inner join " & safTable & " b on (a.id" & safTable & "=b.id and b.code=d." & Replace(fields("CODE"), "]", "#" & detailIndex & "])")
 
                     Else
                         sql = "update a set id" & tabOrig & "=C.ID  from " & safTable & " A, " & tmpTable & " B, " & tabOrig & " C" & "  where C.Code=B." & tabOrig & " and A.Code=B." & Replace(fields("CODE"), "]", "#" & detailIndex & "]")
@@ -996,18 +996,18 @@ Nexti:
 
                             If (fld.LinkAttributes And EnumSAFFieldLinkAttribute__1.SAFLinkAttr_NotUpdatable) = EnumSAFFieldLinkAttribute__1.SAFLinkAttr_NotUpdatable Then
                                 linkColumn = fld.LinkProperty.Name
-                                fldList = fld.LinkProperty.Value
-                                fldName = "C"
-                                fldNameMasterTable = "A"
+                                sourceColumn = fld.LinkProperty.Value
+                                updateAlias = "C"
+                                sourceAlias = "A"
                             Else
                                 linkColumn = fld.LinkProperty.Value
-                                fldList = fld.LinkProperty.Name
-                                fldName = "A"
-                                fldNameMasterTable = "C"
+                                sourceColumn = fld.LinkProperty.Name
+                                updateAlias = "A"
+                                sourceAlias = "C"
                             End If
 
 
-                            _safConnect.ExecuteSQL("UPDATE " & fldName & " SET " & linkColumn & " = " & fldNameMasterTable & "." & fldList & " FROM " & safTable & " A, " & tmpTable & " B, " & fld.LinkObject & " C  WHERE A.Code = B." & Replace(fields("CODE"), "]", "#" & detailIndex & "]") & " AND C.Code = B." & Replace(fields(key), "]", "#" & detailIndex & "]") & " AND RTrim(B." & Replace(fields(key), "]", "#" & detailIndex & "]") & ") <> ''" & If(Not overwriteExist, " AND (A." & linkColumn & " = 0 OR A." & linkColumn & " Is Null)", ""))
+                            _safConnect.ExecuteSQL("UPDATE " & updateAlias & " SET " & linkColumn & " = " & sourceAlias & "." & sourceColumn & " FROM " & safTable & " A, " & tmpTable & " B, " & fld.LinkObject & " C  WHERE A.Code = B." & Replace(fields("CODE"), "]", "#" & detailIndex & "]") & " AND C.Code = B." & Replace(fields(key), "]", "#" & detailIndex & "]") & " AND RTrim(B." & Replace(fields(key), "]", "#" & detailIndex & "]") & ") <> ''" & If(Not overwriteExist, " AND (A." & linkColumn & " = 0 OR A." & linkColumn & " Is Null)", ""))
                             If overwriteExist AndAlso (fld.LinkAttributes And EnumSAFFieldLinkAttribute__1.SAFLinkAttr_NotUpdatable) <> EnumSAFFieldLinkAttribute__1.SAFLinkAttr_NotUpdatable Then
                                 _safConnect.ExecuteSQL("UPDATE A SET " & linkColumn & " = Null  FROM " & safTable & " A, " & tmpTable & " B WHERE A.Code = B." & Replace(fields("CODE"), "]", "#" & detailIndex & "]") & " AND RTrim(B." & Replace(fields(key), "]", "#" & detailIndex & "]") & ") In ('', '0')")
 
@@ -1031,8 +1031,8 @@ Nexti:
             Next
 
 
-            If multiTab <> "" Then
-                _safConnect.ExecuteSQL("UPDATE " & multiTab & " SET SYS_FLAGS = 0")
+            If linkTable <> "" Then
+                _safConnect.ExecuteSQL("UPDATE " & linkTable & " SET SYS_FLAGS = 0")
 
             End If
 
