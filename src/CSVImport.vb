@@ -56,9 +56,9 @@ Public Class CSVImport
 
         Dim codeColumn As Integer
         Dim multiTables As Boolean
-        Dim lineIDs As Integer
+        Dim passNo As Integer
         Dim unicodePrefix As String
-        Dim ora As String
+        Dim dateUpdateList As String
         Dim delimit As String
         Dim errText As String = ""
         Dim fld As ISAFField
@@ -496,7 +496,7 @@ LNext:
 
             Do
 
-                lineIDs = lineIDs + 1
+                passNo = passNo + 1
 
 
                 safObject = _safConnect.Parent.NewObject(safTable)
@@ -505,7 +505,7 @@ LNext:
                 fields = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
                 insertSql = ""
-                ora = ""
+                dateUpdateList = ""
 
                 For j = 0 To attrList.Count - 1
 
@@ -538,7 +538,7 @@ LNext:
                                 If fld.Attributes(ISAFFieldAttributeEnum.SAFObjectField_Auto) Then
                                     If fld.Name <> "Code" AndAlso fld.Name <> "DXCode" Then
                                         If fld.Attributes(ISAFFieldAttributeEnum.SAFObjectField_Date) Then
-                                            ora = ora & fld.Name
+                                            dateUpdateList = dateUpdateList & fld.Name
                                         Else
                                             insertSql = insertSql & fld.Name
                                         End If
@@ -549,7 +549,7 @@ LNext:
                                                 insertSql = insertSql & " = CAST(Replace(B.[" & attrList(j) & "],',','.') AS FLOAT),"
 
                                             ElseIf fld.Attributes(ISAFFieldAttributeEnum.SAFObjectField_Date) Then
-                                                ora = ora & " = Convert(datetime,B.[" & attrList(j) & "],104),"
+                                                dateUpdateList = dateUpdateList & " = Convert(datetime,B.[" & attrList(j) & "],104),"
 
                                             ElseIf fld.Attributes(ISAFFieldAttributeEnum.SAFObjectField_AutoStr) Then
                                                 insertSql = insertSql & " = CAST(B.[" & attrList(j) & "] AS NVARCHAR(2000)),"
@@ -572,7 +572,7 @@ LNext:
 
 
                                             ElseIf fld.Attributes(ISAFFieldAttributeEnum.SAFObjectField_Date) Then
-                                                ora = ora & " = case when A." & fld.Name & " Is Null OR Year(A." & fld.Name & ") <= 1900 then Convert(datetime,B.[" & attrList(j) & "],104) else A." & fld.Name & " end,"
+                                                dateUpdateList = dateUpdateList & " = case when A." & fld.Name & " Is Null OR Year(A." & fld.Name & ") <= 1900 then Convert(datetime,B.[" & attrList(j) & "],104) else A." & fld.Name & " end,"
 
                                             ElseIf fld.Attributes(ISAFFieldAttributeEnum.SAFObjectField_AutoStr) Then
                                                 insertSql = insertSql & " = CASE WHEN (A." & fld.Name & " Is Null) OR RTrim(CAST(A." & fld.Name & " AS NVARCHAR(2000))) = '" & fld.DefaultValue & "' THEN CAST(B.[" & attrList(j) & "] AS NVARCHAR(2000)) ELSE A." & fld.Name & " END,"
@@ -604,9 +604,9 @@ LNext:
                 End If
 
 
-                If Len(ora) > 0 Then
+                If Len(dateUpdateList) > 0 Then
 
-                    ora = Left(ora, Len(ora) - 1)
+                    dateUpdateList = Left(dateUpdateList, Len(dateUpdateList) - 1)
 
                 End If
 
@@ -618,7 +618,7 @@ LNext:
 
                 Me.Notify()
 
-                If lineIDs = 1 AndAlso fields.ContainsKey("CODE") Then
+                If passNo = 1 AndAlso fields.ContainsKey("CODE") Then
                     _safConnect.ExecuteSQL("CREATE INDEX IX_Code ON " & tmpTable & " (" & fields("CODE") & ")")
 
                 End If
@@ -636,8 +636,8 @@ LNext:
                 End If
 
 
-                If Len(ora) > 0 Then
-                    _safConnect.ExecuteSQL("UPDATE  A SET " & ora & " FROM " & safTable & " A inner join " & tmpTable & " B on A.Code=B." & fields("CODE"))
+                If Len(dateUpdateList) > 0 Then
+                    _safConnect.ExecuteSQL("UPDATE  A SET " & dateUpdateList & " FROM " & safTable & " A inner join " & tmpTable & " B on A.Code=B." & fields("CODE"))
                 End If
                 Me.Notify()
 
@@ -691,11 +691,11 @@ LNext:
                 If safTable = "EREmployee" Or safTable = "WRPerson" Then
                     If safTable = "WRPerson" Then
                         safTable = "EREmployee"
-                        If lineIDs = 1 Then
+                        If passNo = 1 Then
                             Continue Do
                         End If
                     End If
-                    If lineIDs > 1 Then
+                    If passNo > 1 Then
                         _safConnect.ExecuteSQL("UPDATE P SET IDEREmployee = E.ID FROM WRPerson P, EREmployee E WHERE P.Code = E.Code AND P.IDEREmployee Is Null")
 
                     End If
