@@ -40,9 +40,9 @@ Public Class DefaultPlugin
     ''' </summary>
     Private Function PluginTypes() As HashSet(Of IPluginTypeInfoNET) Implements ISAFPluginNET.PluginTypes
         PluginTypes = New HashSet(Of IPluginTypeInfoNET)
-        Dim x As IPluginTypeInfoNET
-        x = New PluginTypeInfoNET
-        With x
+        Dim typeInfo As IPluginTypeInfoNET
+        typeInfo = New PluginTypeInfoNET
+        With typeInfo
             .ClassToReplace = "CSVImport.CSVImporter"
             .ClassName = "SAFCSVImportNET.CSVImport"
             .PluginType = Mellaria.SAF.SAFTypeLibNET.SAFPluginTypeEnum.saftypImport
@@ -132,7 +132,7 @@ Public Class DefaultPlugin
             .Description.Add(Mellaria.SAF.SAFTypeLibNET.SAFLanguageEnum.SAF_EST, "SAF andmete import (TXT, CSV)")
             .Description.Add(Mellaria.SAF.SAFTypeLibNET.SAFLanguageEnum.SAF_ENG, "SAF data import (TXT, CSV)")
         End With
-        PluginTypes.Add(x)
+        PluginTypes.Add(typeInfo)
     End Function
 
 End Class

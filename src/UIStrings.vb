@@ -61,8 +61,8 @@ End Sub
 ''' Returns "" for an id that is not strictly between First and Last.
 ''' </summary>
 Public Function SStr(ByVal id As SAFStrings, ByVal ParamArray params() As Object) As String
-    Dim lParams() As String
-    Dim paramStart As Integer, i As Integer
+    Dim textPieces() As String
+    Dim lastIndex As Integer, i As Integer
 
     SStr = ""
     If id > SAFStrings.First And id < SAFStrings.Last Then
@@ -76,12 +76,12 @@ Public Function SStr(ByVal id As SAFStrings, ByVal ParamArray params() As Object
             ' into "Errors occured: '" and "'" and gives "Errors occured: 'x.csv'". Extra
             ' parameters are appended at the end, as for MissingField, and extra "%s" markers
             ' disappear. With no parameters, "%s" stays in the text.
-            lParams = Split(SStr, "%s")
+            textPieces = Split(SStr, "%s")
             SStr = ""
-            paramStart = UBound(params)
-            If UBound(lParams) > paramStart Then paramStart = UBound(lParams)
-            For i = 0 To paramStart
-                If i <= UBound(lParams) Then SStr = SStr & lParams(i)
+            lastIndex = UBound(params)
+            If UBound(textPieces) > lastIndex Then lastIndex = UBound(textPieces)
+            For i = 0 To lastIndex
+                If i <= UBound(textPieces) Then SStr = SStr & textPieces(i)
                 If i <= UBound(params) Then SStr = SStr & Convert.ToString(params(i))
             Next i
         End If
